@@ -125,8 +125,7 @@ Public Class VideoDownloader
 
         ' Set default variables
         title = "<html lang="
-        ' Seeding title with the marker makes the loop run at least once. On a failed response,
-        ' title is returned still holding "<html lang=".
+        ' Seeding title with the marker makes the loop run at least once.
         strike = 0
 
         ' Style-checking
@@ -149,6 +148,7 @@ Public Class VideoDownloader
                 response = DirectCast(request.GetResponse(), HttpWebResponse)
             Catch
                 ' If response fails then exit
+                title = "Error"
                 Exit Sub
             End Try
 
