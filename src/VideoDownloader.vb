@@ -212,7 +212,7 @@ Public Class VideoDownloader
         End While
 
         ' Only leading spaces are stripped. Trailing spaces are kept.
-        While title.Chars(0) = " "
+        While title <> "" AndAlso title.Chars(0) = " "
             title = title.Remove(0, 1)
         End While
 

@@ -38,6 +38,7 @@ Public Class VideoDownloaderTests
     <Theory>
     <InlineData(Watch & "flvsample", "Sample Flash Video: Part 1")>
     <InlineData("http://www.youtube.com/v/mp4sample", "Sample MP4 Video")>
+    <InlineData(Watch & "blanktitle", "")>
     <InlineData(Watch & "removed", "Error")>
     <InlineData(Watch & "notvideo", "Error")>
     <InlineData(Watch & "missing", "Error")>
