@@ -28,7 +28,7 @@ Public Class VideoDownloader
         Cleanup()
 
         Try
-            request = DirectCast(WebRequest.Create(inputurl.ToString), HttpWebRequest)
+            request = DirectCast(WebRequest.Create(inputurl), HttpWebRequest)
         Catch
             type = ""
             Exit Sub
@@ -141,7 +141,7 @@ Public Class VideoDownloader
             Cleanup()
 
             ' Create new web request
-            request = DirectCast(WebRequest.Create(URL.ToString), HttpWebRequest)
+            request = DirectCast(WebRequest.Create(URL), HttpWebRequest)
 
             ' Get web request response
             Try
@@ -224,7 +224,7 @@ Public Class VideoDownloader
 
     Public Sub GetPreviewThumbnail(ByVal URL As String, ByRef PictureURL As String)
 
-        PictureURL = "http://i1.ytimg.com/vi/" & URL.Replace("http://www.youtube.com/watch?v=", "").ToString & "/default.jpg"
+        PictureURL = "http://i1.ytimg.com/vi/" & URL.Replace("http://www.youtube.com/watch?v=", "") & "/default.jpg"
 
     End Sub
 
