@@ -78,8 +78,8 @@ Public Class VideoDownloader
             End If
 
             If vidurl.Contains("rv.2.rating") Then
-                ' Chr(44) is a comma, so the address ends before the first quote-comma pair.
-                Dim pos As Int32 = vidurl.IndexOf("""" & Chr(44))
+                ' The address ends before the first quote-comma pair.
+                Dim pos As Int32 = vidurl.IndexOf(""",")
                 vidurl = vidurl.Remove(pos, vidurl.Length - pos)
             End If
 
